@@ -1,0 +1,22 @@
+-- Superbowl: the tables and columns that TelviLor reads and writes (T-SQL).
+CREATE TABLE mstCompany (CompanyID int PRIMARY KEY, strCompany varchar(50), strFYStart varchar(2), strFYEnd varchar(2));
+CREATE TABLE mstPeriod (strPeriod varchar(6) PRIMARY KEY, intFiscalYear int, strMonth varchar(20), intFiscalMonth int, intFiscalQuarter int);
+CREATE TABLE mstPrincipal (PrincipalID int IDENTITY(1,1) PRIMARY KEY, strPrincipal varchar(50));
+CREATE TABLE mstBrandManager (BrandManagerID int IDENTITY(1,1) PRIMARY KEY, strBrandManager varchar(50));
+CREATE TABLE mstGroupingDaily (GroupingDailyID int IDENTITY(1,1) PRIMARY KEY, strGroupingDaily varchar(50));
+CREATE TABLE mstBrand (BrandID int IDENTITY(1,1) PRIMARY KEY, strBrand varchar(50), refPrincipalID int, refBrandManagerID int, refGroupingDailyID int, blnActive bit, strFYStart varchar(10), strFYEnd varchar(10));
+CREATE TABLE mstUserGroupForecast (UserGroupID int IDENTITY(1,1) PRIMARY KEY, strUserGroup varchar(20), blnView bit, blnEdit bit, blnSpecial bit);
+CREATE TABLE mstUser (UserID int IDENTITY(1,1) PRIMARY KEY, strUserName varchar(50), strDomainLogin varchar(50), refUserGroupForecastID int, strRegion varchar(50));
+CREATE TABLE mstUserBrand (refUserID int, refBrandID int);
+CREATE TABLE mstUsageLog (UsageLogID int IDENTITY(1,1) PRIMARY KEY, mstUserID int, dtStamp varchar(14), strSystem varchar(20));
+CREATE TABLE mstOpenSeason (OpenSeasonID int IDENTITY(1,1) PRIMARY KEY, refBrandID int, strDateStart varchar(8), strDateEnd varchar(8), strLastUser varchar(50), strLastEdit varchar(12));
+CREATE TABLE mstBranch (BranchID int IDENTITY(1,1) PRIMARY KEY, strBranch varchar(50), strRegionDesc2 varchar(50), strRegionOrder varchar(4));
+CREATE TABLE mstCustomer (strCustomerNo varchar(10) PRIMARY KEY, refBranchID int);
+CREATE TABLE dwdCustomer (strCustomerNo varchar(10) PRIMARY KEY, strCustomerName varchar(50), strRegionDesc2 varchar(50), strRegionOrder varchar(4));
+CREATE TABLE dwdProduct (strProdCode varchar(10) PRIMARY KEY, strProdName varchar(50), refBrandID int, blnQF int, intSize int, intPack int);
+CREATE TABLE dwfSales (refPeriod varchar(6), refCustomerNo varchar(10), refProdCode varchar(10), dbl9lTotal decimal(18,4));
+CREATE TABLE dwfQFPlan (strPeriod varchar(6), refBrandID int, strCustomerNo varchar(10), dblQF decimal(18,4), strLastUser varchar(50), dtStamp varchar(12));
+CREATE TABLE dwfQFAdjustment (strPeriod varchar(6), refBrandID int, strCustomerNo varchar(10), dblQF decimal(18,4), blnApplied bit, strNotes varchar(8000), strLog varchar(8000), strLastUser varchar(50), dtStamp varchar(12));
+CREATE TABLE dwfQF (strPeriod varchar(6), strProdCode varchar(10), strCustomerNo varchar(10), dblBudget9l decimal(18,8), percRegion decimal(18,8), percProduct decimal(18,8), strLastUser varchar(50), dtStamp varchar(12));
+CREATE TABLE stkProductPeriod (mstPeriod varchar(6), mstProdCode varchar(10), dblQF decimal(18,4));
+CREATE TABLE sysCronJob (CronJobID int IDENTITY(1,1) PRIMARY KEY, dtCronJob varchar(12), Type varchar(20), param varchar(200), Status varchar(20), Result varchar(8000));

@@ -16,7 +16,7 @@ Public Class Index
 
     Protected Sub btnLogin_Click(sender As Object, e As EventArgs) Handles btnLogin.Click
         Dim strUser As String
-        strUser = db.CleanString(Request.LogonUserIdentity.Name.ToUpper)
+        strUser = db.CleanString(Request.ServerVariables("LOGON_USER").ToUpper)
 
         lblMessage.Text = strUser & "<br>"
 

@@ -62,7 +62,7 @@ Public Class SystemFunctions
     ''' the session before the insert, so a failed insert still leaves it set.
     ''' </summary>
     Public Shared Function LogginUser(ByVal Request As Object, ByRef Session As Object) As Boolean
-        Dim _str_userid As String = db.CleanString(CStr(Request.LogonUserIdentity.Name.ToUpper()))
+        Dim _str_userid As String = db.CleanString(CStr(Request.ServerVariables("LOGON_USER").ToUpper()))
         Try
             Dim biz_user As Object = db.getRow(ProjectFunctions.sql_get_Users(_str_userid, "Forecast"), False)
             If biz_user IsNot Nothing Then

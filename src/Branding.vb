@@ -831,7 +831,7 @@ Public Class Branding
         ' The rows are grouped by blnQF, so at most one row is the qualified total.
         ' subtotalSalesLY adds both rows into the all-product total.
         For Each o As Object In ds.Tables(0).Rows
-            If o("blnQF") = True Then
+            If o("blnQF") = 1 Then
                 subtotalSalesLYF = o("dbl9lTotal")
             End If
             subtotalSalesLY += o("dbl9lTotal")
@@ -849,7 +849,7 @@ Public Class Branding
             "GROUP BY blnQF " &
             "ORDER BY blnQF ")
         For Each o As Object In ds.Tables(0).Rows
-            If o("blnQF") = True Then
+            If o("blnQF") = 1 Then
                 subtotalSalesYTDF = o("dbl9lTotal")
             End If
             subtotalSalesYTD += o("dbl9lTotal")

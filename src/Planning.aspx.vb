@@ -251,8 +251,12 @@ Public Class Planning
         dr("#") = "" : dr("Region") = "% of Total"
 
         For i As Integer = 2 To intTotalColIndex
-            dr(i) = Math.Round(Brand.PlannedDT.Rows(intTotalRowIndex)(i) / _
-                       Brand.PlannedDT.Rows(intTotalRowIndex)(intTotalColIndex), 4)
+            Try
+                dr(i) = Math.Round(Brand.PlannedDT.Rows(intTotalRowIndex)(i) / _
+                           Brand.PlannedDT.Rows(intTotalRowIndex)(intTotalColIndex), 4)
+            Catch ex As DivideByZeroException
+                'No plan yet: the % row stays blank.
+            End Try
         Next i
 
         UpdatePlanningPercRow = dr

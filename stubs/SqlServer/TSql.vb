@@ -19,6 +19,9 @@ Public Class TSql
         sql = Regex.Replace(sql, "^(\s*UPDATE\s+(\w+)\s+SET\s+.*?\s+FROM\s+)\2\s+INNER\s+JOIN\s+(\w+)\s+ON\s+(.*?)\s+((?:INNER\s+JOIN\s+.*?\s+)?)WHERE\s+(.*)$",
                             "$1$3 $5WHERE ($4) AND ($6)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
+        ' MAX(str...)+n: SQL Server makes the whole UNION column a number; SQLite would sort that
+        ' number before the text of the other rows, so it stays text here.
+        sql = Regex.Replace(sql, "(MAX\(str\w+\)\s*\+\s*\d+)", "CAST($1 AS varchar(10))", RegexOptions.IgnoreCase)
         Dim t As List(Of String) = Tokens(sql)
         ' LEFT(x, n) becomes SUBSTR(x, 1, n).
         For i As Integer = 0 To t.Count - 1

@@ -20,12 +20,14 @@ Public Class db
 
     ''' <summary>
     ''' Gives a DataSet for SQL that returns rows, and the number of rows affected for a
-    ''' statement. On failure a SELECT gives Nothing and a statement -1.
+    ''' statement. On failure a SELECT gives Nothing and a statement -1. New SQL passes its
+    ''' values as parameters.
     ''' </summary>
-    Public Shared Function doQuery(ByVal sql As String) As Object
+    Public Shared Function doQuery(ByVal sql As String, ByVal ParamArray parameters() As SqlParameter) As Object
         Try
             Using cn As New SqlConnection(ConnectionString), cmd As New SqlCommand(sql, cn)
                 cmd.CommandTimeout = 600
+                cmd.Parameters.AddRange(parameters)
                 cn.Open()
                 Using rdr As SqlDataReader = cmd.ExecuteReader()
                     If rdr.FieldCount = 0 Then

@@ -34,5 +34,6 @@ INSERT INTO mstOpenSeason (refBrandID, strDateStart, strDateEnd, strLastUser, st
   VALUES (0, strftime('%Y%m%d', 'now', '-1 month'), strftime('%Y%m%d', 'now', '+1 year'), 'Dana Dev', strftime('%Y%m%d%H%M', 'now'));
 INSERT INTO dwfQFPlan SELECT strPeriod, 1, strCustomerNo, 300 + intFiscalMonth * 10, 'Dana Dev', '202606011200'
   FROM mstPeriod, dwdCustomer WHERE intFiscalYear = 2027 AND strCustomerNo LIKE 'HIST%';
+INSERT INTO dwfQFPlan SELECT strPeriod, 2, strCustomerNo, 500, 'Dana Dev', '202606011200' FROM dwfQFPlan WHERE refBrandID = 1;
 INSERT INTO dwfQFAdjustment SELECT strPeriod, refBrandID, strCustomerNo, dblQF, 0, CASE WHEN strPeriod = '202607' THEN 'Promotion in July' ELSE '' END,
-  'New Record from PLANNING - 1 Jun 2026 12:00 - Dana Dev', strLastUser, dtStamp FROM dwfQFPlan;
+  'New Record from PLANNING - 1 Jun 2026 12:00 - Dana Dev', strLastUser, dtStamp FROM dwfQFPlan WHERE refBrandID = 1;

@@ -34,6 +34,7 @@ Module Program
     Private Sub Serve(ByVal client As TcpClient)
         Try
             Using client
+                client.NoDelay = True
                 Dim stream As NetworkStream = client.GetStream()
                 Do
                     Dim type As Integer
@@ -91,8 +92,7 @@ Module Program
             Dim n As Integer = Math.Min(Size, data.Length - offset)
             Dim last As Boolean = offset + n >= data.Length
             Dim header As Byte() = {type, If(last, CByte(1), CByte(0)), CByte((n + 8) >> 8), CByte((n + 8) And 255), 0, 0, packet, 0}
-            stream.Write(header, 0, 8)
-            stream.Write(data, offset, n)
+            stream.Write(header.Concat(data.Skip(offset).Take(n)).ToArray(), 0, n + 8)
             offset += n
             packet = CByte((packet + 1) And 255)
             If last Then Exit Do

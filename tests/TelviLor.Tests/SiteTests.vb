@@ -16,6 +16,12 @@ Public Class SiteTests
         Assert.EndsWith("Home.aspx", Site.SignedIn("dev").Url)
         Assert.Contains("VISITOR Insufficient Access.", Site.SignedIn("visitor").Text)
         Assert.Contains("Your Session has expired", New Site("dev").Get("Index.aspx?M=1"))
+        Dim dev As Site = Site.SignedIn("dev")
+        Assert.Contains("Planning help", dev.Get("HelpPlanning.aspx"))
+        Assert.Contains("Adjustment comments", dev.Get("AdjustmentsComments.aspx"))
+        dev.Get("Index.aspx")
+        dev.Get("HelpPlanning.aspx")
+        Assert.EndsWith("Index.aspx?M=1", dev.Url)
     End Sub
 
     <Fact>
@@ -52,11 +58,13 @@ Public Class SiteTests
         dev.Post("txtQFTarget", "12,000", "btnCalculate", "Calculate")
         Dim regions As Double = (From i In {3, 4, 5} Select CDbl(dev.Value("gvPlanning$ctl0" & i & "$txtTotal"))).Sum()
         Assert.InRange(regions, 11999.0, 12001.0)
+        dev.Post("gvPlanning$ctl03$txtTotal", "6,000", "btnCalculateRe", "Re-Calculate")
+        Assert.Equal(6000 + CDbl(dev.Value("gvPlanning$ctl04$txtTotal")) + CDbl(dev.Value("gvPlanning$ctl05$txtTotal")), CDbl(dev.Value("txtQFTarget")), 0)
         dev.Post("btnSave", "Save")
         Assert.Contains("Brand QFs will be processed shortly.", dev.Text)
         Dim plan As DataRow = db.getRow("SELECT SUM(dblQF) AS dblQF, COUNT(*) AS intRows FROM dwfQFPlan WHERE refBrandID = 3 AND strPeriod >= '" & (fy - 1) & "07' AND strPeriod <= '" & fy & "06'", False)
         Assert.Equal(36, plan("intRows"))
-        Assert.InRange(CDbl(plan("dblQF")), 11999.0, 12001.0)
+        Assert.Equal(CDbl(dev.Value("txtQFTarget")), CDbl(plan("dblQF")), 0)
         Assert.NotNull(db.getRow("SELECT * FROM sysCronJob WHERE param = 'BrandID=3|Finyear=" & fy & "|CopyBrandID=0|BrandName=Harbour Gin' AND Status IN ('New', 'Done')", False))
 
         dev.Get("Planning.aspx")
@@ -81,6 +89,11 @@ Public Class SiteTests
         Assert.Equal(250D, adjustment("dblQF"))
         Assert.StartsWith("[new: 250, old: n/a - ", adjustment("strLog"))
         Assert.Contains("[new: 250, old: n/a", dev.Page)
+        dev.Post("gvAdjusted$ctl02$txtOct", "900", "btnRecalc", "Recalc")
+        Assert.Equal(900, (From i In {3, 4, 5} Select CInt(dev.Value("gvAdjusted$ctl0" & i & "$txtOct"))).Sum())
+        dev.Post("btnExport", "Export")
+        Assert.Contains("attachment;filename=Adjustments_CapeWhite_", dev.Headers("Content-Disposition"))
+        Assert.Contains("FY 2027 - Adjusted Forecast 9L", dev.Page)
 
         Dim rsm As Site = Site.SignedIn("rsm")
         rsm.Get("Adjestments.aspx")

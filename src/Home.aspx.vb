@@ -21,9 +21,10 @@ Public Class Home
 
                 lblReportName.Text = strReportName
 
-                If Session("User") Is Nothing Then SystemFunctions.LogginUser(Request, Session)
-                Report = New BrandReport(strReportName, params, Session("USER")("UserID"))
-                Report.getForecastReport(phReport)
+                If Session("User") IsNot Nothing OrElse SystemFunctions.LogginUser(Request, Session) Then
+                    Report = New BrandReport(strReportName, params, Session("USER")("UserID"))
+                    Report.getForecastReport(phReport)
+                End If
 
             End If
         End If

@@ -35,6 +35,9 @@ Public Class SiteTests
         Dim anonymous As New Site("dev")
         anonymous.Get("HelpPlanning.aspx")
         Assert.EndsWith("Index.aspx?M=1", anonymous.Url)
+        Dim unknown As New Site("visitor")
+        unknown.Get("Home.aspx")
+        Assert.EndsWith("Index.aspx?M=1", unknown.Url)
     End Sub
 
     <Fact>

@@ -30,7 +30,7 @@ Public Class Index
             End If
 
         Catch ex As Exception
-            lblMessage.Text &= "<i>An error has occured, please contact the system administrator.</i><BR>" & ex.Message & ex.StackTrace
+            lblMessage.Text &= "<i>An error has occured, please contact the system administrator.</i>"
             Web.Security.FormsAuthentication.SignOut()
             Session("USER") = Nothing
         End Try

@@ -12,11 +12,13 @@ Public Class MyBrands
             If Not Session("USER")("blnSpecial") Then
                 Try
                     ddlUser.Items.FindByValue(Session("USER")("UserID")).Selected = True
+                Catch ex As Exception
+                    ' A user missing from the list keeps only "- Select User -".
+                    ddlUser.Items.FindByValue("-1").Selected = True
+                Finally
                     For idx As Integer = ddlUser.Items.Count - 1 To 0 Step -1
                         If Not ddlUser.Items(idx).Selected Then ddlUser.Items.RemoveAt(idx)
                     Next
-                Catch ex As Exception
-                Finally
                     btnLoad_Click(sender, e)
                 End Try
             End If

@@ -3,10 +3,9 @@
 ''' </summary>
 Public Class BrandReport
     ''' <summary>
-    ''' Shared, so one field serves every instance and request in the process; each loop pass
-    ''' overwrites it before use.
+    ''' Each loop pass overwrites it before use.
     ''' </summary>
-    Private Shared Brand As Branding
+    Private Brand As Branding
     Private frFinYear As Integer
     Private frBrandID, frPrincipalID, frBrandManagerID, frDailyReportGroupingID As Integer
     Private frRegion As String

@@ -8,24 +8,23 @@ Public Class Comments
     Protected WithEvents btnCommentsClose As Global.System.Web.UI.WebControls.Button
     Protected WithEvents lblLastEdit As Global.System.Web.UI.WebControls.Literal
 
-    Private Shared strPeriod As String
-    Private Shared strBrandID As String
-    Private Shared strCustomerNo As String
+    Private strPeriod As String
+    Private strBrandID As String
+    Private strCustomerNo As String
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-
+        ' Read on every request, before Save's click: a postback keeps this page's address.
+        strPeriod = db.CleanString(Request("P"))
+        Dim lngBrandID As Long
+        If Long.TryParse(Request("BID"), lngBrandID) Then
+            strBrandID = lngBrandID.ToString(Globalization.CultureInfo.InvariantCulture)
+        Else
+            strBrandID = "NULL"
+        End If
+        strCustomerNo = db.CleanString(Request("c"))
     End Sub
 
     Private Sub Comments_LoadComplete(sender As Object, e As EventArgs) Handles Me.LoadComplete
         If Me.Page.IsPostBack = False Then
-            strPeriod = db.CleanString(Request("P"))
-            Dim lngBrandID As Long
-            If Long.TryParse(Request("BID"), lngBrandID) Then
-                strBrandID = lngBrandID.ToString(Globalization.CultureInfo.InvariantCulture)
-            Else
-                strBrandID = "NULL"
-            End If
-            strCustomerNo = db.CleanString(Request("c"))
-
             Call LoadComments()
         End If
     End Sub

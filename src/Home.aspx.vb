@@ -2,7 +2,7 @@ Imports System.Web.UI.WebControls
 
 Public Class Home
     Inherits System.Web.UI.Page
-    Private Shared Report As BrandReport
+    Private Report As BrandReport
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not Page.IsPostBack Then
             Dim strReportName As String = "Forecast Report by Focus Brands"

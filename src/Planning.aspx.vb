@@ -9,13 +9,20 @@ Public Class Planning
     Public dr As DataRow
     Public ds As DataSet
 
-    Private Shared Brand As Branding
-    Public Shared arrSales As New Collection
-    Public Shared arrSalesYTD As New Collection
-    Public Shared dblProjected As Double
-    Public Shared dblQFCurrent As Double
-    Public Shared dblQFTarget As Double
-    Public Shared percCompleted As Double = 1.0 'Set to 1 to prevnt division with zero in first loop.
+    Private Shared Property Brand As Branding
+        Get
+            Return TryCast(System.Web.HttpContext.Current.Session("Planning.Brand"), Branding)
+        End Get
+        Set(value As Branding)
+            System.Web.HttpContext.Current.Session("Planning.Brand") = value
+        End Set
+    End Property
+    Public arrSales As New Collection
+    Public arrSalesYTD As New Collection
+    Public dblProjected As Double
+    Public dblQFCurrent As Double
+    Public dblQFTarget As Double
+    Public percCompleted As Double = 1.0 'Set to 1 to prevnt division with zero in first loop.
 
     Private Shared blnDebug As Object = False
 
@@ -157,8 +164,9 @@ Public Class Planning
 
         'LOAD Projected value.
 
+        ' With no earlier year to measure, the divisor is 1, as in getPlanningStats.
         Try
-            dblProjected = Math.Round(arrSalesYTD(CStr(drPeriod("intFiscalYear")))("dbl9lTotal") / percCompleted, 4)
+            dblProjected = Math.Round(arrSalesYTD(CStr(drPeriod("intFiscalYear")))("dbl9lTotal") / If(percCompleted = 0, 1, percCompleted), 4)
         Catch ex As Exception
             dblProjected = 0
         End Try
@@ -487,7 +495,7 @@ Public Class Planning
             If grdRow.Cells(intRegionColIndex).Text = "Global" Then
                 intGlobalRowIndex = rowIndex
             Else
-                dblQFTarget += txtQFTotal.Text.Replace(",", "")
+                dblQFTarget += Val(txtQFTotal.Text.Replace(",", ""))
 
             End If
 
@@ -528,7 +536,7 @@ Public Class Planning
                 Try
 
                     Try
-                        cellValue1 = DirectCast(grdRow.Cells(intTotalColIndex).Controls(1), TextBox).Text.Replace(",", "")
+                        cellValue1 = Val(DirectCast(grdRow.Cells(intTotalColIndex).Controls(1), TextBox).Text.Replace(",", ""))
                     Catch ex_arg As ArgumentException
                         'TEXTBOX CONTROLS ERRORS OUT in 2023 Year.
                         cellValue1 = grdRow.Cells(intTotalColIndex).Text.Replace(",", "")

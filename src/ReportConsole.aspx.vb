@@ -8,7 +8,7 @@ Imports System.Data.SqlClient
 Imports System.Web.HttpApplication
 Partial Public Class ReportConsole
     Inherits System.Web.UI.Page
-    Private Shared Report As BrandReport
+    Private Report As BrandReport
 
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

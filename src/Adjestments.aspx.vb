@@ -394,9 +394,9 @@ Public Class Adjestments
                                 For intRowStats As Integer = 0 To Brand.PlanningStatsDT.Rows.Count - 1
                                     If Brand.PlanningStatsDT.Rows(intRowStats).Item(xRegion).ToString = dt.Rows(intRow).Item(xRegion).ToString Then
                                         If chkDecimal.Checked Then
-                                            dblDVC = Math.Round(dblAdjust * Brand.PlanningStatsDT.Rows(intRow - 1).Item(intColLastQFLY), My.Settings.intDecimals, MidpointRounding.AwayFromZero)
+                                            dblDVC = Math.Round(dblAdjust * Brand.PlanningStatsDT.Rows(intRowStats).Item(intColLastQFLY), My.Settings.intDecimals, MidpointRounding.AwayFromZero)
                                         Else
-                                            dblDVC = Math.Round(dblAdjust * Brand.PlanningStatsDT.Rows(intRow - 1).Item(intColLastQFLY), 0, MidpointRounding.AwayFromZero)
+                                            dblDVC = Math.Round(dblAdjust * Brand.PlanningStatsDT.Rows(intRowStats).Item(intColLastQFLY), 0, MidpointRounding.AwayFromZero)
                                         End If
                                         txtQuantity.Text = dblDVC
                                         Exit For

@@ -535,6 +535,8 @@ Public Class Branding
         Dim dsStats As DataSet
 
         dsStats = getStats()
+        ds = getPerformanceYTD()
+        dsStats.Tables(0).Merge(ds.Tables(0))
 
         Return db.MergeDataSets(dsStats, "Region").Copy
 
@@ -777,6 +779,8 @@ Public Class Branding
 
                 winRSM.Add(1)
             Next
+            ' No fifth block follows, so Q4, the column just before Total, is written here.
+            o(intIdxTotal - 1) = BalPhasing
 
             ' Total is the sum of the twelve month cells only. Average is written to the column
             ' right after Total, so Average must stay directly behind Total in
@@ -1191,7 +1195,7 @@ Public Class Branding
     ''' Returns one row per region plus Global with the FY-2 and FY-1 totals, the last twelve
     ''' periods, and this year's plan and adjusted forecast. Headers take the end year of each
     ''' window, e.g. a Jul 2017 - Jun 2018 window is "FY 2018". % Gro is FY-1 over FY-2, minus 1:
-    ''' 1,100 against 1,000 gives 0.1.
+    ''' 1,100 against 1,000 gives 0.1. The other growth columns are measured against FY-1.
     ''' </summary>
     Private Function getStats() As DataSet
 
@@ -1223,11 +1227,11 @@ Public Class Branding
         subSQL12 = "" &
             "SELECT strRegionOrder, strRegionDesc2, 0 as col1, 0 as col2, Round(SUM(dbl9lTotal),4) AS col3, 0 as col4, 0 AS col5 " &
             "FROM (dwdProduct INNER JOIN dwfSales ON dwdProduct.strProdCode = dwfSales.refProdCode) INNER JOIN dwdCustomer ON dwfSales.refCustomerNo = dwdCustomer.strCustomerNo " &
-            "WHERE refBrandID = " & BrandID & " AND refPeriod >= '" & Duodecimal.Add(Date.Today, -12).ToString("yyyyMM") & "' AND refPeriod <= '" & Duodecimal.Add(Date.Today, 0).ToString("yyyyMM") & "' " &
+            "WHERE refBrandID = " & BrandID & " AND refPeriod >= '" & Duodecimal.Add(Date.Today, -12).ToString("yyyyMM") & "' AND refPeriod < '" & Duodecimal.Add(Date.Today, 0).ToString("yyyyMM") & "' " &
             "GROUP BY dwdCustomer.strRegionOrder, dwdCustomer.strRegionDesc2 UNION ALL " &
             "SELECT '0' AS strRegionOrder, 'Global' AS strRegionDesc2, 0 as col1, 0 as col2, Round(SUM(dbl9lTotal),4) AS col3, 0 as col4, 0 AS col5 " &
             "FROM (dwdProduct INNER JOIN dwfSales ON dwdProduct.strProdCode = dwfSales.refProdCode) INNER JOIN dwdCustomer ON dwfSales.refCustomerNo = dwdCustomer.strCustomerNo " &
-            "WHERE refBrandID = " & BrandID & " AND refPeriod >= '" & Duodecimal.Add(Date.Today, -12).ToString("yyyyMM") & "' AND refPeriod <= '" & Duodecimal.Add(Date.Today, 0).ToString("yyyyMM") & "' "
+            "WHERE refBrandID = " & BrandID & " AND refPeriod >= '" & Duodecimal.Add(Date.Today, -12).ToString("yyyyMM") & "' AND refPeriod < '" & Duodecimal.Add(Date.Today, 0).ToString("yyyyMM") & "' "
 
         subSQLPlan = "" &
             "SELECT strRegionOrder, strRegionDesc2, 0 as col1, 0 as col2, 0 AS col3, Round(SUM(dblQF),4) as col4, 0 AS col5 " &
@@ -1254,11 +1258,11 @@ Public Class Branding
                     "ROUND(SUM(col2),4) AS 'FY " & DateFinYearEndMin1.ToString("yyyy") & "', " &
                     "CASE WHEN SUM(col1) <> 0 THEN ROUND(SUM(col2)/SUM(col1) -1,4) ELSE 0.0 END as '% Gro', " &
                     "ROUND(SUM(col3),4) AS 'Last 12 Mnths', " &
-                    "CASE WHEN SUM(col2) <> 0 THEN ROUND(SUM(col3)/SUM(col1) -1,4) ELSE 0.0 END as '% Gro 12', " &
+                    "CASE WHEN SUM(col2) <> 0 THEN ROUND(SUM(col3)/SUM(col2) -1,4) ELSE 0.0 END as '% Gro 12', " &
                     "ROUND(SUM(col4),4) as 'QF Plan " & FinYear & "', " &
-                    "CASE WHEN SUM(col2) <> 0 THEN ROUND(SUM(col4)/SUM(col1) -1,4) ELSE 0.0 END as '% Gro Plan', " &
+                    "CASE WHEN SUM(col2) <> 0 THEN ROUND(SUM(col4)/SUM(col2) -1,4) ELSE 0.0 END as '% Gro Plan', " &
                     "ROUND(SUM(col5),4) as 'QF Adj " & FinYear & "', " &
-                    "CASE WHEN SUM(col2) <> 0 THEN ROUND(SUM(col5)/SUM(col1) -1,4) ELSE 0.0 END as '% Gro Adj'" &
+                    "CASE WHEN SUM(col2) <> 0 THEN ROUND(SUM(col5)/SUM(col2) -1,4) ELSE 0.0 END as '% Gro Adj'" &
             "FROM (" & subSQLFY2 & " UNION ALL " & subSQLFY1 & " UNION ALL " & subSQL12 & " UNION ALL " & subSQLPlan & " UNION ALL " & SubSQLAdj & ") as tblDir " &
             "GROUP BY strRegionOrder, strRegionDesc2 " &
             "ORDER BY strRegionOrder, strRegionDesc2"
@@ -1953,7 +1957,7 @@ Public Class Branding
     ''' Loads only customers whose number starts with HIST, keyed by region name, so each region
     ''' maps to a single customer. That customer is the first in strRegionOrder, strCustomerNo
     ''' order; later customers of the same region are dropped by the catch. The collection is
-    ''' Shared, so each call replaces it for every Branding instance.
+    ''' Shared, so each call replaces it, once filled, for every Branding instance.
     ''' </summary>
     Public Shared Function LoadCustomers() As Collection
 
@@ -1961,17 +1965,18 @@ Public Class Branding
 
         ds = db.doQuery("SELECT strCustomerNo, strRegionDesc2 as Region FROM dwdCustomer GROUP BY strCustomerNo, strRegionDesc2, strRegionOrder HAVING strCustomerNo LIKE ('HIST%') ORDER BY strRegionOrder, strCustomerNo ASC")
 
-        arrCustomers = New Collection
+        Dim arrLoaded As New Collection
 
         For Each dr As Object In ds.Tables(0).Rows
             Try
-                arrCustomers.Add(dr, dr("Region"))
+                arrLoaded.Add(dr, dr("Region"))
             Catch ex As ArgumentException
 
             End Try
         Next
 
-        Return arrCustomers
+        arrCustomers = arrLoaded
+        Return arrLoaded
 
     End Function
 

@@ -185,7 +185,7 @@ Public Class QFGen
                         Dim drSKU As DataRow = arrProductSales(K)
                         dtTimeStamp = Date.Now
                         ' CInt rounds half to even, so an adjustment from -0.5 to 0.5 writes
-                        ' nothing and leaves the existing rows for that period in place.
+                        ' nothing and only clears the existing rows for that period.
                         If CInt(arrQFA(arrRegion(I).Item("Region"))(arrPeriod(J)).Item("dblQF")) <> 0 Then
                             For L = 2 To arrCustomerSales.Count
                                 Dim drCustomer As DataRow = arrCustomerSales(L)
@@ -222,6 +222,11 @@ Public Class QFGen
                                 )
                                 intRecords += 1
                                 If NoStop Then Return
+                            Next L
+                        Else
+                            For L = 2 To arrCustomerSales.Count
+                                Dim drCustomer As DataRow = arrCustomerSales(L)
+                                db.doQuery("DELETE FROM " & My.Settings.dwfQFTable & " WHERE strPeriod = '" & SqlText(arrPeriod(J)) & "' AND strProdCode = '" & SqlText(drSKU.Item("strProdCodeF")) & "' AND strCustomerNo = '" & SqlText(drCustomer.Item("strCustomerNo")) & "'; ")
                             Next L
                         End If
                     Next K
@@ -267,9 +272,8 @@ Public Class QFGen
 
         'now only price per period
         Dim dblTotalQF As Double = 0
-        ' This reads rows for arrPeriod(J) but writes the month J-1 after DateFinYearStart. The
-        ' two agree only while arrPeriod lists consecutive months from the year start. The sum
-        ' covers every customer of every region.
+        ' This reads and writes the rows of arrPeriod(J). The sum covers every customer of every
+        ' region.
         For J = 1 To arrPeriod.Count
             For K As Integer = 2 To arrProductSales.Count
                 My.Response.Write("<BR>stkPP: " & Date.Now.ToString("yyyy/MM/dd HH:mm:ss") & ": " & currcustomer & ", " & intRecords)
@@ -287,7 +291,7 @@ Public Class QFGen
                 db.doQuery(
                      "UPDATE stkProductPeriod SET dblQF = Round(" & dblTotalQF & "*9000/" &
                         drSKU.Item("intSize") * drSKU.Item("intPack") & ",4)" &
-                     "WHERE mstPeriod = '" & DateAdd(DateInterval.Month, J - 1, DateFinYearStart).ToString("yyyyMM") & "'  " &
+                     "WHERE mstPeriod = '" & SqlText(arrPeriod(J)) & "'  " &
                      "AND mstProdCode =  '" & SqlText(drSKU.Item("strProdCode5")) & "' "
                 )
             Next K
@@ -317,7 +321,7 @@ Public Class QFGen
                 db.doQuery(
                      "UPDATE stkProductPeriod SET dblQF = Round(" & dblTotalQF & "*9000/" &
                         drSKU.Item("intSize") * drSKU.Item("intPack") & ",4)" &
-                     "WHERE mstPeriod = '" & DateAdd(DateInterval.Month, J - 1, DateFinYearStart).ToString("yyyyMM") & "'  " &
+                     "WHERE mstPeriod = '" & SqlText(arrPeriod(J)) & "'  " &
                      "AND mstProdCode =  '" & SqlText(drSKU.Item("strProdCode5")) & "' "
                 )
             Next K
@@ -359,15 +363,19 @@ Public Class QFGen
             db.doQuery("DELETE FROM " & My.Settings.dwfQFTable & " WHERE strProdCode = '" & SqlText(drSKU.Item("strProdCodeF")) & "' AND strPeriod >= '" & DateFinYearStart.ToString("yyyyMM") & "' And strPeriod <= '" & DateFinYearEnd.ToString("yyyyMM") & "'")
             ' The source product's rows are copied to this SKU and matched to this brand's
             ' dwfQFPlan by period and by the region of the plan customer. For example, dblQF 1000,
-            ' source percRegion 0.1 and percProduct 0.25 give dblBudget9l 400 and percRegion 0.4.
+            ' source percRegion 0.1 and percProduct 0.25 and this SKU's share 0.5 give dblBudget9l
+            ' 200 and percRegion 0.4.
             Dim rows As Object = db.doQuery(
                 "INSERT INTO " & My.Settings.dwfQFTable & " ( strPeriod, strCustomerNo, strProdCode, dblBudget9l, percRegion, percProduct, strLastUser, dtStamp ) " &
-                "SELECT " & My.Settings.dwfQFTable & ".strPeriod, " & My.Settings.dwfQFTable & ".strCustomerNo, '" & SqlText(drSKU.Item("strProdCodeF")) & "' as strXProdCode, Round(dblQF*percRegion/percProduct*1,8) AS dblXBudget9l, Round(percRegion/percProduct,8) AS percXRegion, Round(" & drSKU.Item("percContribution") & ",8) AS percXProduct, 'Copy SKU QF' AS strLastUser, '" & Date.Now.ToString("yyyyMMddHHmm") & "' AS dtStamp " &
+                "SELECT " & My.Settings.dwfQFTable & ".strPeriod, " & My.Settings.dwfQFTable & ".strCustomerNo, '" & SqlText(drSKU.Item("strProdCodeF")) & "' as strXProdCode, Round(dblQF*percRegion/percProduct*" & drSKU.Item("percContribution") & ",8) AS dblXBudget9l, Round(percRegion/percProduct,8) AS percXRegion, Round(" & drSKU.Item("percContribution") & ",8) AS percXProduct, 'Copy SKU QF' AS strLastUser, '" & Date.Now.ToString("yyyyMMddHHmm") & "' AS dtStamp " &
                 "FROM (dwfQFPlan INNER JOIN ((" & My.Settings.dwfQFTable & " INNER JOIN dwdProduct ON " & My.Settings.dwfQFTable & ".strProdCode = dwdProduct.strProdCode) INNER JOIN dwdCustomer ON " & My.Settings.dwfQFTable & ".strCustomerNo = dwdCustomer.strCustomerNo) ON dwfQFPlan.strPeriod = " & My.Settings.dwfQFTable & ".strPeriod) INNER JOIN dwdCustomer AS dwdCustomer_1 ON (dwfQFPlan.strCustomerNo = dwdCustomer_1.strCustomerNo) AND (dwdCustomer.strRegionDesc2 = dwdCustomer_1.strRegionDesc2) " &
                 "WHERE dwfQFPlan.refBrandID=" & BrandID & " AND dwfQFPlan.strPeriod>='" & DateFinYearStart.ToString("yyyyMM") & "' And dwfQFPlan.strPeriod<='" & DateFinYearEnd.ToString("yyyyMM") & "' AND " & My.Settings.dwfQFTable & ".strProdCode='" & SqlText(CopyProdCode) & "'"
             )
-            If Not rows Is Nothing Then
+            If Not rows Is Nothing AndAlso rows <> -1 Then
                 TotalCopied = TotalCopied + rows
+            Else
+                TotalCopied = Nothing
+                Exit For
             End If
         Next
         If TotalCopied Is Nothing Then Throw New Exception("Copy Brand has Failed. ")

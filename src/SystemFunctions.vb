@@ -25,9 +25,8 @@ Public Class SystemFunctions
                         Return (dt.ToString(format))
                     End If
                 Case 12
-                    ' Seconds are set to 1 here. The default format hides them, but a caller's
-                    ' format can show them.
-                    dt = New Date(CInt(strDT.Substring(0, 4)), CInt(strDT.Substring(4, 2)), CInt(strDT.Substring(6, 2)), CInt(strDT.Substring(8, 2)), CInt(strDT.Substring(10, 2)), 1)
+                    ' The stamp has no seconds, so they are 0.
+                    dt = New Date(CInt(strDT.Substring(0, 4)), CInt(strDT.Substring(4, 2)), CInt(strDT.Substring(6, 2)), CInt(strDT.Substring(8, 2)), CInt(strDT.Substring(10, 2)), 0)
                     If format = "" Then
                         Return (dt.ToString("d MMM yyyy HH:mm"))
                     Else

@@ -75,6 +75,23 @@ Public Class DbTests
     End Sub
 
     <Fact>
+    Public Sub StatsAndPerformanceMeasureTheLastTwelveMonthsAgainstLastYear()
+        Dim thisPeriod As String = Date.Today.ToString("yyyyMM")
+        db.doQuery("INSERT INTO dwfSales VALUES ('" & thisPeriod & "', 'C1001', 'CR075A', 1000)")
+        Try
+            Dim brand As New Branding(db.getRow("SELECT * FROM mstPeriod WHERE strPeriod = '" & thisPeriod & "'", False)("intFiscalYear"), 1)
+            Dim glob As DataRow = brand.getStatsAndPerformance().Select("Region = 'Global'")(0)
+            Dim last12 As Double = db.getRow("SELECT SUM(dbl9lTotal) AS dbl9lTotal FROM dwfSales INNER JOIN dwdProduct ON refProdCode = strProdCode WHERE refBrandID = 1 " &
+                                             "AND refPeriod >= '" & Duodecimal.Add(Date.Today, -12).ToString("yyyyMM") & "' AND refPeriod < '" & thisPeriod & "'", False)("dbl9lTotal")
+            Assert.Equal(last12, CDbl(glob("Last 12 Mnths")), 2)
+            Assert.Equal(Math.Round(last12 / glob("FY " & brand.DateFinYearEndMin1.ToString("yyyy")) - 1, 4), CDbl(glob("% Gro 12")), 4)
+            Assert.True(glob("YTD TY") > 1000)
+        Finally
+            db.doQuery("DELETE FROM dwfSales WHERE refPeriod = '" & thisPeriod & "' AND refProdCode = 'CR075A' AND dbl9lTotal = 1000")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BrandingBuildsItsRegionTables()
         Dim brand As New Branding(2027, 1)
         Dim adjusted As DataTable = brand.GetAdjustedFullYear()

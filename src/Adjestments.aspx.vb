@@ -106,14 +106,12 @@ Public Class Adjestments
         Return Convert.ToString(value).Replace("'", "''")
     End Function
     Private Sub Save()
-        Dim newCustNo, newPeriod As String, strLastChange, strLog As String
+        Dim newCustNo, newPeriod As String
         Dim dt As DataTable
         Dim dblAdjust As Double
         Dim txtAdjust As TextBox
         Dim dtNow = DateTime.Now
         Dim intUpdates As Integer = 0
-
-        Dim lblOutput As Label = Page.Master.FindControl("ctl00_lblOutput")
 
         dt = Brand.AdjustedDT
         Dim intColRegion = dt.Columns.IndexOf("Region")
@@ -360,14 +358,11 @@ Public Class Adjestments
         RecalcRegions()
     End Sub
     Private Sub RecalcRegions()
-        Dim strCustNo As String
         Dim dblDVC, dblAdjust As Double
         Dim dtNow = DateTime.Now
         Dim txtAdjust, txtQuantity As TextBox
         Dim intUpdates As Integer = 0
         Dim intColLastQFLY As Integer
-
-        Dim lblOutput As Label = Page.Master.FindControl("ctl00_lblOutput")
         Dim drPeriod = db.getRow("SELECT * FROM mstPeriod WHERE strPeriod = '" & Date.Today.ToString("yyyyMM") & "'", False)
         Dim braStall As New Branding(drPeriod.Item("intFiscalYear"), Brand.BrandID, "- All -")
         Brand.PlanningStatsDT = Brand.getStatsAndProjections(braStall, Brand, 100)

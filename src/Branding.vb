@@ -406,10 +406,6 @@ Public Class Branding
 
     Public Function GetPlannedFullYear() As DataTable
 
-        Dim ds As New DataSet
-
-        ds.Tables.Add()
-
         Return db.MergeDataSets(getFullYearFact("QF PLANNED"), "Region")
 
     End Function
@@ -422,13 +418,10 @@ Public Class Branding
     ''' </summary>
     Public Function GetPlannedAndHistoricFullYear() As DataTable
 
-        Dim ds As New DataSet
         Dim dsFY1 As DataSet
 
         Dim brand1 As Branding
         Dim brand2 As Branding
-
-        ds.Tables.Add()
 
         dsFY1 = getFullYearFact("QF PLANNED", True, True, "Planned: ")
 
@@ -449,29 +442,17 @@ Public Class Branding
     ''' </summary>
     Public Function GetLogFullYear() As DataTable
 
-        Dim ds As New DataSet
-
-        ds.Tables.Add()
-
         Return db.MergeDataSets(getFullYearFactNoAgrigate("LOG"), "Region").Copy
 
     End Function
 
     Public Function GetAppliedFullYear() As DataTable
 
-        Dim ds As New DataSet
-
-        ds.Tables.Add()
-
         Return db.MergeDataSets(getFullYearFactNoAgrigate("APPLIED"), "Region").Copy
 
     End Function
 
     Public Function GetAdjustedFullYear() As DataTable
-
-        Dim ds As New DataSet
-
-        ds.Tables.Add()
 
         Return db.MergeDataSets(getFullYearFact("QF ADJUSTED"), "Region").Copy
 
@@ -483,10 +464,7 @@ Public Class Branding
     ''' </summary>
     Public Function GetActualFullYear() As DataTable
 
-        Dim ds As New DataSet
         Dim ds2 As DataSet
-
-        ds.Tables.Add()
 
         ds2 = getFullYearFact("ACTUAL")
 
@@ -497,19 +475,11 @@ Public Class Branding
 
     Public Function GetVarianceFullYear1() As DataTable
 
-        Dim ds As New DataSet
-
-        ds.Tables.Add()
-
         Return db.MergeDataSets(getFullYearVariance("VARIANCE PLANNED"), "Region").Copy
 
     End Function
 
     Public Function GetVarianceFullYear2() As DataTable
-
-        Dim ds As New DataSet
-
-        ds.Tables.Add()
 
         Return db.MergeDataSets(getFullYearVariance("VARIANCE ADJUSTED"), "Region").Copy
 
@@ -521,9 +491,8 @@ Public Class Branding
     ''' </summary>
     Public Function getStatsAndProjections(ByVal tempBrand As Branding, ByVal Brand As Branding, ByVal percCompleted As Double) As DataTable
 
-        Dim dsProjections, dsPlanningStats As DataSet
+        Dim dsPlanningStats As DataSet
 
-        dsProjections = New DataSet
         dsPlanningStats = getPlanningStats(tempBrand, Brand, percCompleted)
         Return dsPlanningStats.Tables(0).Copy
 
@@ -544,7 +513,6 @@ Public Class Branding
 
     Public Function getStatsAndGrowth() As DataTable
 
-        Dim ds As New DataSet
         Dim dsStats As DataSet
 
         dsStats = getGrowth()
@@ -658,7 +626,6 @@ Public Class Branding
     ''' </summary>
     Public Function getSalesRhythm2(ByVal dtRhythm As DataTable) As DataTable
 
-        Dim ds As New DataSet
         Dim drSource As DataRow
         Dim intIdxTotal, intIdxRegion, i As Integer
         Dim drSummary As DataRow
@@ -727,7 +694,6 @@ Public Class Branding
     ''' </summary>
     Public Function getReportForcast() As DataTable
 
-        Dim ds As New DataSet
         Dim dsStats As DataSet
 
         dsStats = getStats()
@@ -745,7 +711,6 @@ Public Class Branding
     ''' </summary>
     Public Function getReportRSM() As DataTable
 
-        Dim ds As New DataSet
         Dim dt As DataTable
         Dim intIdxRegion, intIdxTotal, i, i2 As Integer
         Dim BalQ1 As Integer
@@ -980,7 +945,6 @@ Public Class Branding
     Private Function getPerformanceYTD() As DataSet
 
         Dim ds As New DataSet
-        Dim dsData As DataSet = New DataSet
         Dim subtotalLY As String
         Dim subtotalTYQF As String
         Dim subtotalTY As String
@@ -1052,7 +1016,6 @@ Public Class Branding
     Private Function getYtdActualVsQF() As DataSet
 
         Dim ds As New DataSet
-        Dim dsData As DataSet = New DataSet
         Dim sqlActual As String
         Dim sqlQF As String
         Dim strSQL As String
@@ -1107,7 +1070,6 @@ Public Class Branding
     Private Function getGrowth() As DataSet
 
         Dim ds As New DataSet
-        Dim dsData As DataSet = New DataSet
         Dim subSQL12ly, subSQL12CY, subSQL6ly, subSQL6CY, subSQL3ly, subSQL3Cy As String
         Dim strSQL As String
         Dim strWhereRegion As String = ""
@@ -1200,7 +1162,6 @@ Public Class Branding
     Private Function getStats() As DataSet
 
         Dim ds As New DataSet
-        Dim dsData As DataSet = New DataSet
         Dim subSQLFY2, subSQLFY1, subSQL12, subSQLPlan, SubSQLAdj As String
         Dim strSQL As String
 
@@ -1281,7 +1242,6 @@ Public Class Branding
     ''' </summary>
     Private Function getFullYearVariance(ByVal Fact As String, Optional ByVal blnQuaters As Boolean = True) As DataSet
 
-        Dim ds As New DataSet
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
         Dim strSQLFromFilterChain2 As String = ""
@@ -1297,7 +1257,6 @@ Public Class Branding
         Dim strQuaterEnd As String = ""
 
         winTrend = New Duodecimal(DateFinYearStart)
-        winTrend.getPeriod()
         dsReturn = New DataSet
         dsReturn.Tables.Add()
 
@@ -1354,7 +1313,6 @@ Public Class Branding
                                                                    strxTabFields))
             End If
 
-            winTrend.getPeriod()
             winTrend.Add(1)
         Next
 
@@ -1370,7 +1328,6 @@ Public Class Branding
     ''' </summary>
     Private Function getFullYearFactNoAgrigate(ByVal Fact As String) As DataSet
 
-        Dim ds As New DataSet
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
         Dim strFilterCondition As String = ""
@@ -1381,7 +1338,6 @@ Public Class Branding
         Dim strField1 As String = ""
 
         winTrend = New Duodecimal(DateFinYearStart)
-        winTrend.getPeriod()
         dsReturn = New DataSet
         dsReturn.Tables.Add()
 
@@ -1409,7 +1365,6 @@ Public Class Branding
             'Monthly values
             dsReturn.Tables(0).Merge(getPeriodFactByRegion(strField1 & " AS '" & winTrend.DuoDate.ToString("MMM") & "'", strSQLFromFilterChain, strFilterCondition, strxTabFields, False, strTrailinTabField))
 
-            winTrend.getPeriod()
             winTrend.Add(1)
         Next
 
@@ -1425,7 +1380,6 @@ Public Class Branding
     ''' </summary>
     Private Function getFullYearFact(ByVal Fact As String, Optional ByVal blnQuaters As Boolean = True, Optional ByVal blnTotals As Boolean = True, Optional ByVal regionHeader As String = "") As DataSet
 
-        Dim ds As New DataSet
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
         Dim strFilterCondition As String = ""
@@ -1516,7 +1470,6 @@ Public Class Branding
     ''' </summary>
     Private Function getFullYearMixedFact(Optional ByVal blnQuaters As Boolean = True, Optional ByVal blnTotals As Boolean = True, Optional ByVal regionHeader As String = "") As DataSet
 
-        Dim ds As New DataSet
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
         Dim strFilterCondition As String = ""
@@ -1704,9 +1657,6 @@ Public Class Branding
                                          Optional ByVal blnDecimal As Boolean = False, Optional ByVal blnPerc As Boolean = False) As String
 
         Dim i, i2, i3 As Integer
-        Dim strShowDetailScript As String
-        Dim strMSG As String
-        Dim dblTotal As Double
 
         For i = 0 To dt.Columns.Count - 1
             ' A header cell without a width gets the default before the cases below may override

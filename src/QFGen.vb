@@ -40,7 +40,6 @@ Public Class QFGen
         DateFiscalYearEnd = SystemFunctions.getLastCompletedFiscalEnd()
 
         Fiscal = " AND strPeriod >= '" & DateFinYearStart.ToString("yyyyMM") & "' AND strPeriod <= '" & DateFinYearEnd.ToString("yyyyMM") & "'"
-        arrRegion = New Collection
         arrRegion = Branding.LoadCustomers()
     End Sub
     ''' <summary>
@@ -354,7 +353,6 @@ Public Class QFGen
     ''' CopyProdCode's rows, and returns the number of rows inserted.
     ''' </summary>
     Public Function CopyProductQF(ByVal CopyProdCode As String) As Integer
-        Dim retResult As Integer
         Dim TotalCopied As Object = 0
 
         arrProductSales = getProducts()
@@ -379,8 +377,7 @@ Public Class QFGen
             End If
         Next
         If TotalCopied Is Nothing Then Throw New Exception("Copy Brand has Failed. ")
-        retResult = TotalCopied
-        Return retResult
+        Return TotalCopied
     End Function
 
     ''' <summary>

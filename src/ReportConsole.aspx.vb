@@ -12,7 +12,6 @@ Partial Public Class ReportConsole
 
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim blnPostBack As Boolean = Page.IsPostBack
     End Sub
     Private Function RunReport() As PlaceHolder
         Dim rptParms As New Collection

@@ -1769,9 +1769,9 @@ Public Class Branding
                                     If dt.Columns(i).ColumnName.Contains("%C") Then
                                         dg.Cells(i).Text = FormatPercent(dg.Cells(i).Text, My.Settings.intDecimals + 1)
                                     ElseIf dt.Columns(i).ColumnName.Contains("% ") Or blnPerc Or (dt.Columns(i).ColumnName.Contains("vs") And dt.Columns(i).ColumnName <> "AVG %Contribution") Then
-                                        dg.Cells(i).Text = ProjectFunctions.FormatPercent(dg.Cells(i).Text, 2, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        dg.Cells(i).Text = ProjectFunctions.FormatPercent(dg.Cells(i).Text, 2)
                                     Else
-                                        dg.Cells(i).Text = ProjectFunctions.FormatNumber(dg.Cells(i).Text, 4, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        dg.Cells(i).Text = ProjectFunctions.FormatNumber(dg.Cells(i).Text, 4)
                                     End If
                                 End If
                             Catch ex As InvalidCastException
@@ -1789,15 +1789,15 @@ Public Class Branding
                                     dg.Cells(i).Text = FormatPercent(dg.Cells(i).Text, My.Settings.intDecimals + 1)
                                 ElseIf dt.Columns(i).ColumnName.Contains("% ") Or blnPerc Or (dt.Columns(i).ColumnName.Contains("vs") And dt.Columns(i).ColumnName <> "AVG %Contribution") Then
                                     If blnDecimal Then
-                                        dg.Cells(i).Text = ProjectFunctions.FormatPercent(dg.Cells(i).Text, My.Settings.intDecimals + 1, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        dg.Cells(i).Text = ProjectFunctions.FormatPercent(dg.Cells(i).Text, My.Settings.intDecimals + 1)
                                     Else
-                                        dg.Cells(i).Text = ProjectFunctions.FormatPercent(dg.Cells(i).Text, 0, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        dg.Cells(i).Text = ProjectFunctions.FormatPercent(dg.Cells(i).Text, 0)
                                     End If
                                 Else
                                     If blnDecimal Then
-                                        dg.Cells(i).Text = ProjectFunctions.FormatNumber(dg.Cells(i).Text, My.Settings.intDecimals, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        dg.Cells(i).Text = ProjectFunctions.FormatNumber(dg.Cells(i).Text, My.Settings.intDecimals)
                                     Else
-                                        dg.Cells(i).Text = ProjectFunctions.FormatNumber(dg.Cells(i).Text, 0, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        dg.Cells(i).Text = ProjectFunctions.FormatNumber(dg.Cells(i).Text, 0)
                                     End If
                                 End If
 
@@ -1825,15 +1825,15 @@ Public Class Branding
                                 .CssClass += " textNumeric"
                                 If dt.Columns(i).ColumnName.Contains("% ") Or blnPerc Or dt.Columns(i).ColumnName.Contains("vs") Then
                                     If blnDecimal Then
-                                        .Text = ProjectFunctions.FormatPercent(.Text, My.Settings.intDecimals + 1, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        .Text = ProjectFunctions.FormatPercent(.Text, My.Settings.intDecimals + 1)
                                     Else
-                                        .Text = ProjectFunctions.FormatPercent(.Text, 0, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        .Text = ProjectFunctions.FormatPercent(.Text, 0)
                                     End If
                                 Else
                                     If blnDecimal Then
-                                        .Text = ProjectFunctions.FormatNumber(.Text, My.Settings.intDecimals, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        .Text = ProjectFunctions.FormatNumber(.Text, My.Settings.intDecimals)
                                     Else
-                                        .Text = ProjectFunctions.FormatNumber(.Text, 0, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                                        .Text = ProjectFunctions.FormatNumber(.Text, 0)
                                     End If
                                 End If
                                 ' A double-click passes the cell's period (looked up from the

@@ -83,7 +83,7 @@ Public Class Planning
 
         strSQLYTD = "SELECT mstPeriod.intFiscalYear, ROUND(Sum(dwfSales.dbl9lTotal),4) AS dbl9lTotal " & _
                     "FROM (mstPeriod INNER JOIN (dwfSales INNER JOIN dwdProduct ON dwfSales.refProdCode = dwdProduct.strProdCode) ON mstPeriod.strPeriod = dwfSales.refPeriod) INNER JOIN dwdCustomer ON dwfSales.refCustomerNo = dwdCustomer.strCustomerNo " & _
-                    "WHERE refBrandID = " & tempBrand.BrandID & " AND ((refPeriod >= '" & tempBrand.DateFinYearStart.ToString("yyyyMM") & "' AND refPeriod <= '" & (dtPeriodYTD).ToString("yyyyMM") & "') " & _
+                    "WHERE refBrandID = " & tempBrand.BrandID & " AND ((refPeriod >= '" & tempBrand.DateFinYearStart.ToString("yyyyMM") & "' AND refPeriod <= '" & dtPeriodYTD.ToString("yyyyMM") & "') " & _
                     "OR (refPeriod >= '" & tempBrand.DateFinYearStartMin1.ToString("yyyyMM") & "' AND refPeriod <= '" & Duodecimal.Add(dtPeriodYTD, -12).ToString("yyyyMM") & "') " & _
                     "OR (refPeriod >= '" & tempBrand.DateFinYearStartMin2.ToString("yyyyMM") & "' AND refPeriod <= '" & Duodecimal.Add(dtPeriodYTD, -24).ToString("yyyyMM") & "') " & _
                     "OR (refPeriod >= '" & tempBrand.DateFinYearStartMin3.ToString("yyyyMM") & "' AND refPeriod <= '" & Duodecimal.Add(dtPeriodYTD, -36).ToString("yyyyMM") & "') " & _

@@ -43,7 +43,7 @@ Public Class ProjectFunctions
 "|BrandName=" & Replace(BrandName, "'", "''")
 
         Dim result As String = "INSERT INTO sysCronJob(dtCronJob, Type, param, Status)" & _
-"VALUES('" & System.DateTime.Now.ToString("yyyyMMddHHmm") & "', 'BrandQF', '" & value.ToString & "', 'New')"
+"VALUES('" & System.DateTime.Now.ToString("yyyyMMddHHmm") & "', 'BrandQF', '" & value & "', 'New')"
 
         Return (result)
     End Function
@@ -56,7 +56,7 @@ Public Class ProjectFunctions
 "|BrandName=" & Replace(BrandName, "'", "''")
 
         Dim result As String = "UPDATE sysCronJob SET Status = 'Removed', Result = 'Duplicate Job in Queue [" & System.DateTime.Now.ToString("yyyyMMdd HH:mm:ss") & "]' WHERE" & _
-" Type = 'BrandQF' AND param like '" & value.ToString & "' AND Status = 'New' "
+" Type = 'BrandQF' AND param like '" & value & "' AND Status = 'New' "
 
         Return (result)
     End Function

@@ -23,15 +23,15 @@ Partial Public Class ReportConsole
 
         ' Index 0 counts as no year chosen, so nothing runs and export stays off.
         If ddlFinYear.SelectedIndex > 0 Then
-            rptParms.Add(ddlFinYear.SelectedValue, "FinYear", , )
-            rptParms.Add(ddlBrand.SelectedValue, "BrandID", , )
-            rptParms.Add(ddlPrincipal.SelectedValue, "PrincipalID", , )
-            rptParms.Add(ddlBrandManager.SelectedValue, "BrandManagerID", , )
-            rptParms.Add(ddlDailyReportGrouping.SelectedValue, "DailyReportGroupingID", , )
-            rptParms.Add(chkDecimal.Checked, "blnDecimal", , )
-            rptParms.Add(ddlRegion.SelectedValue, "frRegion", , )
-            lblReportName.Text = rblReports.SelectedItem.Text.ToString.Trim
-            Report = New BrandReport(rblReports.SelectedItem.Text.ToString.Trim, rptParms, Session("USER")("UserID"))
+            rptParms.Add(ddlFinYear.SelectedValue, "FinYear")
+            rptParms.Add(ddlBrand.SelectedValue, "BrandID")
+            rptParms.Add(ddlPrincipal.SelectedValue, "PrincipalID")
+            rptParms.Add(ddlBrandManager.SelectedValue, "BrandManagerID")
+            rptParms.Add(ddlDailyReportGrouping.SelectedValue, "DailyReportGroupingID")
+            rptParms.Add(chkDecimal.Checked, "blnDecimal")
+            rptParms.Add(ddlRegion.SelectedValue, "frRegion")
+            lblReportName.Text = rblReports.SelectedItem.Text.Trim
+            Report = New BrandReport(rblReports.SelectedItem.Text.Trim, rptParms, Session("USER")("UserID"))
 
             ' Only these two values fill phReport; any other choice only sets the label.
             Select Case rblReports.SelectedValue

@@ -69,7 +69,7 @@ Public Class SystemFunctions
                 Threading.Thread.Sleep(13)
 
                 ' The stamp uses the 14-character layout that DisplayDate reads.
-                db.doQuery(CStr("INSERT INTO mstUsageLog(mstUserID, dtStamp, strSystem) VALUES (" & biz_user("UserID") & ", '" & Date.Now.ToString("yyyyMMddHHmmss") & "', 'Forecast')"))
+                db.doQuery("INSERT INTO mstUsageLog(mstUserID, dtStamp, strSystem) VALUES (" & biz_user("UserID") & ", '" & Date.Now.ToString("yyyyMMddHHmmss") & "', 'Forecast')")
                 Return True
             End If
         Catch ex As Exception

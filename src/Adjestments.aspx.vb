@@ -22,7 +22,7 @@ Public Class Adjestments
 
     Protected Sub LoadBrand()
         If ddlBrand.SelectedValue > 0 And ddlFinYear.SelectedValue > 0 Then
-            Dim dtPlanned As New DataTable
+            Dim dtStats As New DataTable
 
             Brand = New Branding(ddlFinYear.SelectedValue, ddlBrand.SelectedValue, ddlRegion.SelectedValue)
             lblBrand.Text = Brand.BrandLabel
@@ -33,8 +33,8 @@ Public Class Adjestments
             gvPlanned.DataBind()
 
             'STATS AND GROWTH
-            dtPlanned = Brand.getStatsAndGrowth()
-            gvStats.DataSource = dtPlanned
+            dtStats = Brand.getStatsAndGrowth()
+            gvStats.DataSource = dtStats
             gvStats.DataBind()
             gvStats.Visible = True
 
@@ -228,7 +228,7 @@ Public Class Adjestments
         gvExport.DataSource = dt
         gvExport.DataBind()
         gvExport.Caption = gvAdjusted.Caption
-        GribView_PreRender(gvExport)
+        GridView_PreRender(gvExport)
 
         oPlaceHolder.Controls.Add(lblBrand)
         oPlaceHolder.Controls.Add(gvStats)
@@ -243,7 +243,7 @@ Public Class Adjestments
         Response.[End]()
 
     End Sub
-    Private Sub GribView_PreRender(ByRef gv As GridView)
+    Private Sub GridView_PreRender(ByRef gv As GridView)
         Dim blnVariance As Boolean = False
         Try
             Select Case gv.ID
@@ -305,14 +305,14 @@ Public Class Adjestments
             Export()
     End Sub
     Private Sub gv_PreRender(sender As Object, e As EventArgs) Handles gvStats.PreRender, gvPlanned.PreRender, gvAdjusted.PreRender, gvActual.PreRender, gvVariance1.PreRender, gvVariance2.PreRender
-        GribView_PreRender(sender)
+        GridView_PreRender(sender)
     End Sub
     Private Sub Adjestments_PreRenderComplete(sender As Object, e As EventArgs) Handles Me.PreRenderComplete
         ShowLoading(False)
     End Sub
     Private Sub ddlBrand_PreRender(sender As Object, e As EventArgs) Handles ddlBrand.PreRender
         Dim ds As New DataSet,
-            errs As New Collection,
+            arrUserBrands As New Collection,
             intLastBrand As Integer = ddlBrand.Items.Count - 1
         If Not Page.IsPostBack Then
             If Session("User") Is Nothing Then
@@ -321,14 +321,14 @@ Public Class Adjestments
             If Session("USER")!strUserGroup = "RSM" Then
                 ds = db.doQuery("SELECT * FROM mstUserBrand WHERE refUserID = " & Session("USER")!UserID)
                 For Each dr In ds.Tables(0).Rows
-                    errs.Add(dr("refBrandID"), CStr(dr("refBrandID")))
+                    arrUserBrands.Add(dr("refBrandID"), CStr(dr("refBrandID")))
                 Next
                 For brandItem As Integer = intLastBrand To 1 Step -1
-                    If errs.Contains(ddlBrand.Items(brandItem).Value.ToString) = False Then
+                    If arrUserBrands.Contains(ddlBrand.Items(brandItem).Value.ToString) = False Then
                         ddlBrand.Items.RemoveAt(brandItem)
                     End If
                 Next
-                If errs.Count = 0 Then
+                If arrUserBrands.Count = 0 Then
                     lblMessage.Text = "User has no brands. Click <a href='MyBrands.aspx'>here</a> to setup your region and brands."
                 End If
             End If
@@ -364,14 +364,14 @@ Public Class Adjestments
         Dim intUpdates As Integer = 0
         Dim intColLastQFLY As Integer
         Dim drPeriod = db.getRow("SELECT * FROM mstPeriod WHERE strPeriod = '" & Date.Today.ToString("yyyyMM") & "'", False)
-        Dim braStall As New Branding(drPeriod.Item("intFiscalYear"), Brand.BrandID, "- All -")
-        Brand.PlanningStatsDT = Brand.getStatsAndProjections(braStall, Brand, 100)
+        Dim tempBrand As New Branding(drPeriod.Item("intFiscalYear"), Brand.BrandID, "- All -")
+        Brand.PlanningStatsDT = Brand.getStatsAndProjections(tempBrand, Brand, 100)
         intColLastQFLY = Brand.PlanningStatsDT.Columns.IndexOf("%C QF LY")
 
         Dim dt = Brand.AdjustedDT
-        Dim xRegion = dt.Columns.IndexOf("Region")
+        Dim intColRegion = dt.Columns.IndexOf("Region")
 
-        For intColDvc As Integer = xRegion + 1 To dt.Columns.Count - 1
+        For intColDvc As Integer = intColRegion + 1 To dt.Columns.Count - 1
             If Not Brand.getPeriod(dt.Columns(intColDvc).ToString) = "" Then
                 Dim gvRow = gvAdjusted.Rows(0),
                     dr = dt.Rows(0)
@@ -387,7 +387,7 @@ Public Class Adjestments
                             txtQuantity.Text = "0"
                             Try
                                 For intRowStats As Integer = 0 To Brand.PlanningStatsDT.Rows.Count - 1
-                                    If Brand.PlanningStatsDT.Rows(intRowStats).Item(xRegion).ToString = dt.Rows(intRow).Item(xRegion).ToString Then
+                                    If Brand.PlanningStatsDT.Rows(intRowStats).Item(intColRegion).ToString = dt.Rows(intRow).Item(intColRegion).ToString Then
                                         If chkDecimal.Checked Then
                                             dblDVC = Math.Round(dblAdjust * Brand.PlanningStatsDT.Rows(intRowStats).Item(intColLastQFLY), My.Settings.intDecimals, MidpointRounding.AwayFromZero)
                                         Else

@@ -173,7 +173,7 @@ Public Class BrandReport
             gv.Caption = "STATS & FY " & Brand.FinYear & " - Adjusted Forecast 9L"
             gv.DataKeyNames = New String() {"Region"}
 
-            dt = Brand.getReportForcast()
+            dt = Brand.getReportForecast()
 
             gv.DataSource = dt
             gv.DataBind()

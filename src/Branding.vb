@@ -442,13 +442,13 @@ Public Class Branding
     ''' </summary>
     Public Function GetLogFullYear() As DataTable
 
-        Return db.MergeDataSets(getFullYearFactNoAgrigate("LOG"), "Region").Copy
+        Return db.MergeDataSets(getFullYearFactNoAggregate("LOG"), "Region").Copy
 
     End Function
 
     Public Function GetAppliedFullYear() As DataTable
 
-        Return db.MergeDataSets(getFullYearFactNoAgrigate("APPLIED"), "Region").Copy
+        Return db.MergeDataSets(getFullYearFactNoAggregate("APPLIED"), "Region").Copy
 
     End Function
 
@@ -692,7 +692,7 @@ Public Class Branding
     ''' <summary>
     ''' Combines the statistics with the adjusted forecast by month.
     ''' </summary>
-    Public Function getReportForcast() As DataTable
+    Public Function getReportForecast() As DataTable
 
         Dim dsStats As DataSet
 
@@ -1240,7 +1240,7 @@ Public Class Branding
     ''' clauses empty. The output is twelve month columns with a quarter column after every third
     ''' month.
     ''' </summary>
-    Private Function getFullYearVariance(ByVal Fact As String, Optional ByVal blnQuaters As Boolean = True) As DataSet
+    Private Function getFullYearVariance(ByVal Fact As String, Optional ByVal blnQuarters As Boolean = True) As DataSet
 
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
@@ -1253,8 +1253,8 @@ Public Class Branding
         Dim strPeriodField As String = ""
         Dim strPeriodField2 As String = ""
         Dim winTrend As Duodecimal
-        Dim strQuaterStart As String = ""
-        Dim strQuaterEnd As String = ""
+        Dim strQuarterStart As String = ""
+        Dim strQuarterEnd As String = ""
 
         winTrend = New Duodecimal(DateFinYearStart)
         dsReturn = New DataSet
@@ -1294,17 +1294,17 @@ Public Class Branding
                                                                strxTabFields))
 
             'Quaterly Actual vs Planned
-            If i Mod 3 = 1 And blnQuaters Then
+            If i Mod 3 = 1 And blnQuarters Then
                 ' i Mod 3 = 1 marks the first month of a quarter, and its period is held until the
                 ' quarter closes.
-                strQuaterStart = winTrend.getPeriod
+                strQuarterStart = winTrend.getPeriod
             End If
             ' i Mod 3 = 0 closes the quarter, so its filter runs from the held start period to the
             ' current one.
-            If i Mod 3 = 0 And blnQuaters Then
-                strQuaterEnd = winTrend.getPeriod
-                strFilterCondition = " AND " & strPeriodField & ">='" & strQuaterStart & "' AND " & strPeriodField & "<='" & strQuaterEnd & "' AND refBrandID=" & BrandID
-                strFilterCondition2 = " AND " & strPeriodField2 & ">='" & strQuaterStart & "' AND " & strPeriodField2 & "<='" & strQuaterEnd & "' AND refBrandID=" & BrandID
+            If i Mod 3 = 0 And blnQuarters Then
+                strQuarterEnd = winTrend.getPeriod
+                strFilterCondition = " AND " & strPeriodField & ">='" & strQuarterStart & "' AND " & strPeriodField & "<='" & strQuarterEnd & "' AND refBrandID=" & BrandID
+                strFilterCondition2 = " AND " & strPeriodField2 & ">='" & strQuarterStart & "' AND " & strPeriodField2 & "<='" & strQuarterEnd & "' AND refBrandID=" & BrandID
                 ' i / 3 is a Double, but i is a multiple of 3 here, so the header reads Q1 to Q4.
                 dsReturn.Tables(0).Merge(getPeriodVarianceByRegion(strSum, strSum2,
                                                                    "Q" & i / 3,
@@ -1322,11 +1322,11 @@ Public Class Branding
 
     ''' <summary>
     ''' Handles text and flag facts (LOG, APPLIED) that cannot be summed, so there are no quarter,
-    ''' total or Global rows. strTrailinTabField is passed as the GROUPBY argument so the raw
+    ''' total or Global rows. strTrailingTabField is passed as the GROUPBY argument so the raw
     ''' strLog, strNotes or blnApplied values can appear in the select. A region with more than one
     ''' distinct value in a period therefore gets more than one row for it.
     ''' </summary>
-    Private Function getFullYearFactNoAgrigate(ByVal Fact As String) As DataSet
+    Private Function getFullYearFactNoAggregate(ByVal Fact As String) As DataSet
 
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
@@ -1334,7 +1334,7 @@ Public Class Branding
         Dim strxTabFields As String = ""
         Dim strPeriodField As String = ""
         Dim winTrend As Duodecimal
-        Dim strTrailinTabField As String = ""
+        Dim strTrailingTabField As String = ""
         Dim strField1 As String = ""
 
         winTrend = New Duodecimal(DateFinYearStart)
@@ -1349,13 +1349,13 @@ Public Class Branding
                 strField1 = "CASE WHEN dwfQFAdjustment.strNotes <> '' THEN dwfQFAdjustment.strNotes + CHAR(13) + CHAR(13) + dwfQFAdjustment.strLog ELSE dwfQFAdjustment.strLog END"
                 strPeriodField = "dwfQFAdjustment.strPeriod"
                 strxTabFields = "Region"
-                strTrailinTabField = ", strLog, strNotes "
+                strTrailingTabField = ", strLog, strNotes "
             Case "APPLIED"
                 strSQLFromFilterChain = "FROM dwdCustomer LEFT JOIN dwfQFAdjustment ON dwdCustomer.strCustomerNo = dwfQFAdjustment.strCustomerNo"
                 strField1 = "dwfQFAdjustment.blnApplied"
                 strPeriodField = "dwfQFAdjustment.strPeriod"
                 strxTabFields = "Region"
-                strTrailinTabField = ", blnApplied "
+                strTrailingTabField = ", blnApplied "
         End Select
 
         For i = 1 To intFullYearPeriods
@@ -1363,7 +1363,7 @@ Public Class Branding
             ' adjustment row in a month are left out of that month.
             strFilterCondition = " AND (" & strPeriodField & "='" & winTrend.getPeriod & "') AND (refBrandID=" & BrandID & ")"
             'Monthly values
-            dsReturn.Tables(0).Merge(getPeriodFactByRegion(strField1 & " AS '" & winTrend.DuoDate.ToString("MMM") & "'", strSQLFromFilterChain, strFilterCondition, strxTabFields, False, strTrailinTabField))
+            dsReturn.Tables(0).Merge(getPeriodFactByRegion(strField1 & " AS '" & winTrend.DuoDate.ToString("MMM") & "'", strSQLFromFilterChain, strFilterCondition, strxTabFields, False, strTrailingTabField))
 
             winTrend.Add(1)
         Next
@@ -1378,7 +1378,7 @@ Public Class Branding
     ''' with optional quarter columns, Total and Average, plus a Global row. regionHeader prefixes
     ''' every Region value. Any other Fact leaves the FROM clause empty.
     ''' </summary>
-    Private Function getFullYearFact(ByVal Fact As String, Optional ByVal blnQuaters As Boolean = True, Optional ByVal blnTotals As Boolean = True, Optional ByVal regionHeader As String = "") As DataSet
+    Private Function getFullYearFact(ByVal Fact As String, Optional ByVal blnQuarters As Boolean = True, Optional ByVal blnTotals As Boolean = True, Optional ByVal regionHeader As String = "") As DataSet
 
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
@@ -1388,8 +1388,8 @@ Public Class Branding
         Dim strPeriodField As String = ""
         Dim winTrend As Duodecimal
         Dim strQF As String = ""
-        Dim strQuaterStart As String = ""
-        Dim strQuaterEnd As String = ""
+        Dim strQuarterStart As String = ""
+        Dim strQuarterEnd As String = ""
         Dim strPeriodStart As String = ""
         Dim strPeriodEnd As String = ""
         Dim blnRepeatRegionHeader As Boolean = True
@@ -1435,14 +1435,14 @@ Public Class Branding
             dsReturn.Tables(0).Merge(getPeriodFactByRegion("ROUND(" & strQF & ",4) AS '" & winTrend.DuoDate.ToString("MMM") & "'", strSQLFromFilterChain, strFilterCondition, strxTabFields, True, "", strRegionWHERE, regionHeader))
 
             'Quaterly Actual vs Planned
-            If i Mod 3 = 1 And blnQuaters Then
-                strQuaterStart = winTrend.getPeriod
+            If i Mod 3 = 1 And blnQuarters Then
+                strQuarterStart = winTrend.getPeriod
             End If
-            If i Mod 3 = 0 And blnQuaters Then
-                strQuaterEnd = winTrend.getPeriod
+            If i Mod 3 = 0 And blnQuarters Then
+                strQuarterEnd = winTrend.getPeriod
                 ' Quarter and total filters have no IS NULL alternative. Regions without facts in
                 ' the range are absent from those columns rather than padded.
-                strFilterCondition = " AND " & strPeriodField & ">='" & strQuaterStart & "' AND " & strPeriodField & "<='" & strQuaterEnd & "' AND refBrandID=" & BrandID
+                strFilterCondition = " AND " & strPeriodField & ">='" & strQuarterStart & "' AND " & strPeriodField & "<='" & strQuarterEnd & "' AND refBrandID=" & BrandID
                 dsReturn.Tables(0).Merge(getPeriodFactByRegion("ROUND(" & strQF & ",4) AS 'Q" & i / 3 & "'", strSQLFromFilterChain, strFilterCondition, strxTabFields, blnRepeatRegionHeader, "", strRegionWHERE, regionHeader))
             End If
 
@@ -1468,7 +1468,7 @@ Public Class Branding
     ''' the adjusted forecast. Example: for a Jul 2019 - Jun 2020 year viewed in Mar 2020, Jul to
     ''' Mar are actual and Apr to Jun are adjusted.
     ''' </summary>
-    Private Function getFullYearMixedFact(Optional ByVal blnQuaters As Boolean = True, Optional ByVal blnTotals As Boolean = True, Optional ByVal regionHeader As String = "") As DataSet
+    Private Function getFullYearMixedFact(Optional ByVal blnQuarters As Boolean = True, Optional ByVal blnTotals As Boolean = True, Optional ByVal regionHeader As String = "") As DataSet
 
         Dim dsReturn As DataSet
         Dim strSQLFromFilterChain As String = ""
@@ -1478,8 +1478,8 @@ Public Class Branding
         Dim strPeriodField As String = ""
         Dim winTrend As Duodecimal
         Dim strQF As String = ""
-        Dim strQuaterStart As String = ""
-        Dim strQuaterEnd As String = ""
+        Dim strQuarterStart As String = ""
+        Dim strQuarterEnd As String = ""
         Dim strPeriodStart As String = ""
         Dim strPeriodEnd As String = ""
         Dim blnRepeatRegionHeader As Boolean = True
@@ -1520,15 +1520,15 @@ Public Class Branding
             dsReturn.Tables(0).Merge(getPeriodFactByRegion("ROUND(" & strQF & ",4) AS '" & winTrend.DuoDate.ToString("MMM") & "'", strSQLFromFilterChain, strFilterCondition, strxTabFields, True, "", strRegionWHERE, regionHeader))
 
             'Quaterly Actual vs Planned
-            If i Mod 3 = 1 And blnQuaters Then
-                strQuaterStart = winTrend.getPeriod
+            If i Mod 3 = 1 And blnQuarters Then
+                strQuarterStart = winTrend.getPeriod
             End If
             ' The quarter query uses the source and period field chosen for its third month. A
             ' quarter that straddles the current month is therefore summed entirely from that
             ' month's source.
-            If i Mod 3 = 0 And blnQuaters Then
-                strQuaterEnd = winTrend.getPeriod
-                strFilterCondition = " AND " & strPeriodField & ">='" & strQuaterStart & "' AND " & strPeriodField & "<='" & strQuaterEnd & "' AND refBrandID=" & BrandID
+            If i Mod 3 = 0 And blnQuarters Then
+                strQuarterEnd = winTrend.getPeriod
+                strFilterCondition = " AND " & strPeriodField & ">='" & strQuarterStart & "' AND " & strPeriodField & "<='" & strQuarterEnd & "' AND refBrandID=" & BrandID
                 dsReturn.Tables(0).Merge(getPeriodFactByRegion("ROUND(" & strQF & ",4) AS 'Q" & i / 3 & "'", strSQLFromFilterChain, strFilterCondition, strxTabFields, blnRepeatRegionHeader, "", strRegionWHERE, regionHeader))
             End If
 
@@ -1562,7 +1562,7 @@ Public Class Branding
         Dim strSQLUnion As String = ""
 
         ' ORDERBY gets its leading comma here, but GROUPBY is appended as given. Callers must pass
-        ' GROUPBY with its own leading comma, as getFullYearFactNoAgrigate does with ", strLog,
+        ' GROUPBY with its own leading comma, as getFullYearFactNoAggregate does with ", strLog,
         ' strNotes ".
         If ORDERBY <> "" Then ORDERBY = ", " & ORDERBY
         If blnUnion Then

@@ -591,7 +591,7 @@ Public Class Planning
 
 #Region "gvSales PreRender for Visuals"
 
-    Private Sub GribView_PreRender(ByRef gv As GridView)
+    Private Sub GridView_PreRender(ByRef gv As GridView)
         Dim blnNoTotal As Boolean = False
 
         Try
@@ -622,10 +622,10 @@ Public Class Planning
         End If
         gv.Visible = True
 
-    End Sub 'GribView_PreRender
+    End Sub 'GridView_PreRender
 
     Private Sub gv_PreRender(sender As Object, e As EventArgs) Handles gvSalesR1.PreRender, gvSalesR2.PreRender, gvStats.PreRender, gvPlanning.PreRender
-        GribView_PreRender(sender)
+        GridView_PreRender(sender)
     End Sub
 
 #End Region

@@ -50,7 +50,7 @@ Public Class QFGen
         Generate(BrandID, True)
     End Sub
     Private Function getProducts() As Collection
-        Dim currProdCode As String = ""
+        Dim strSep As String = ""
         Dim dblTotal As Double = 0
 
         strProdCodes = ""
@@ -86,15 +86,15 @@ Public Class QFGen
             ' A second row with the same strProdCodeF makes Add throw.
             arrProductSales.Add(dr, dr.Item("strProdCodeF"))
             If dr.Item("strProdCodeF") <> "Total" Then
-                strProdCodes &= currProdCode & "'" & SqlText(dr.Item("strProdCodeF")) & "'"
-                currProdCode = ","
+                strProdCodes &= strSep & "'" & SqlText(dr.Item("strProdCodeF")) & "'"
+                strSep = ","
             End If
         Next
 
         Return arrProductSales
     End Function
     Private Sub Generate(ByVal BrandID As Integer, Optional ByVal blnOnlyApplyChanges As Boolean = False)
-        Dim currcustomer As String = ""
+        Dim currRegion As String = ""
         Dim dtTimeStamp As Date
         Dim arrNew As Collection
         Dim strAction As String = "Generate QF"
@@ -114,12 +114,12 @@ Public Class QFGen
             ' later would be added to arrQFA under the same key, and Add would throw. Within a
             ' region the period is the key, so there must be only one adjustment row per region
             ' and period.
-            If currcustomer <> dr.Item("Region") Then
-                If arrNew.Count > 0 Then arrQFA.Add(arrNew, currcustomer)
+            If currRegion <> dr.Item("Region") Then
+                If arrNew.Count > 0 Then arrQFA.Add(arrNew, currRegion)
                 arrNew = New Collection
             End If
             arrNew.Add(dr, dr.Item("strPeriod"))
-            currcustomer = dr.Item("Region")
+            currRegion = dr.Item("Region")
             Try
                 ' Each period is collected once: a repeated key raises ArgumentException, which is
                 ' swallowed.
@@ -128,7 +128,7 @@ Public Class QFGen
             Catch ex1 As Exception
             End Try
         Next
-        If arrNew.Count > 0 Then arrQFA.Add(arrNew, currcustomer)
+        If arrNew.Count > 0 Then arrQFA.Add(arrNew, currRegion)
 
         arrProductSales = getProducts()
 
@@ -136,10 +136,10 @@ Public Class QFGen
         For I = arrRegion.Count To 1 Step -1
             arrCustomerSales = New Collection
             'region starts here 
-            currcustomer = arrRegion(I).Item("Region")
+            currRegion = arrRegion(I).Item("Region")
             'customers starts here
             Fiscal = " AND refPeriod >= '" & DateFiscalYearStart.ToString("yyyyMM") & "' AND refPeriod <= '" & DateFiscalYearEnd.ToString("yyyyMM") & "'"
-            ds = db.doQuery(sqlGetSalesByCustomer(Fiscal, Me.BrandID, currcustomer))
+            ds = db.doQuery(sqlGetSalesByCustomer(Fiscal, Me.BrandID, currRegion))
             ' Rows(0) is the region's Total row, sorted first by percRegion 1.0. With no customer
             ' sales it is the only row and its sum is NULL.
             dblRegionQF = db.nz(ds.Tables(0).Rows(0).Item("dbl9lTotal"), 0.0)
@@ -255,7 +255,7 @@ Public Class QFGen
                         )
                     Catch ex As NullReferenceException
                     End Try
-                    My.Response.Write("<BR>dwfQF: " & Date.Now.ToString("yyyy/MM/dd HH:mm:ss") & ": " & currcustomer & ", " & intRecords)
+                    My.Response.Write("<BR>dwfQF: " & Date.Now.ToString("yyyy/MM/dd HH:mm:ss") & ": " & currRegion & ", " & intRecords)
 
 
                 Catch ex As Exception
@@ -275,7 +275,7 @@ Public Class QFGen
         ' region.
         For J = 1 To arrPeriod.Count
             For K As Integer = 2 To arrProductSales.Count
-                My.Response.Write("<BR>stkPP: " & Date.Now.ToString("yyyy/MM/dd HH:mm:ss") & ": " & currcustomer & ", " & intRecords)
+                My.Response.Write("<BR>stkPP: " & Date.Now.ToString("yyyy/MM/dd HH:mm:ss") & ": " & currRegion & ", " & intRecords)
                 Dim drSKU As DataRow = arrProductSales(K)
                 dr = db.getRow(
                     "SELECT COUNT(*) as intRecords, Round(SUM(dblBudget9l),8) as dblBudget9L FROM " & My.Settings.dwfQFTable & " WHERE strPeriod = '" & SqlText(arrPeriod(J)) & "' AND strProdCode IN ('" & SqlText(drSKU.Item("strProdCodeF")) & "')",

@@ -56,7 +56,7 @@ Partial Public Class ReportConsole
 
     End Sub
 
-    Protected Sub blnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
+    Protected Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
         ' The report is rebuilt on this request so that phReport and Report are filled before
         ' rendering.
         RunReport()
@@ -133,23 +133,23 @@ Partial Public Class ReportConsole
 
 
     End Sub
-    Private Sub ddlFinYear_PreRender(sender As Object, e As EventArgs) Handles ddlFinYear.DataBound
+    Private Sub ddlFinYear_DataBound(sender As Object, e As EventArgs) Handles ddlFinYear.DataBound
         Dim year As Integer = Request.QueryString("FY")
         ' Setting SelectedValue to a value not in the list throws, so it is checked first.
         If Not ddlFinYear.Items.FindByValue(year) Is Nothing Then ddlFinYear.SelectedValue = year
     End Sub
 
-    Private Sub ddlBrand_PreRender(sender As Object, e As EventArgs) Handles ddlBrand.DataBound
+    Private Sub ddlBrand_DataBound(sender As Object, e As EventArgs) Handles ddlBrand.DataBound
         Dim brand As Integer = Request.QueryString("BID")
         If Not ddlBrand.Items.FindByValue(brand) Is Nothing Then ddlBrand.SelectedValue = brand
     End Sub
 
-    Private Sub ddlPrincipal_PreRender(sender As Object, e As EventArgs) Handles ddlPrincipal.DataBound
+    Private Sub ddlPrincipal_DataBound(sender As Object, e As EventArgs) Handles ddlPrincipal.DataBound
         Dim PrincipalID As Integer = Request.QueryString("PID")
         If Not ddlPrincipal.Items.FindByValue(PrincipalID) Is Nothing Then ddlPrincipal.SelectedValue = PrincipalID
     End Sub
 
-    Private Sub ddlBrandManager_PreRender(sender As Object, e As EventArgs) Handles ddlBrandManager.DataBound
+    Private Sub ddlBrandManager_DataBound(sender As Object, e As EventArgs) Handles ddlBrandManager.DataBound
         Dim BrandManagerID As Integer = Request.QueryString("BMID")
         If Not ddlBrandManager.Items.FindByValue(BrandManagerID) Is Nothing Then ddlBrandManager.SelectedValue = BrandManagerID
     End Sub

@@ -61,15 +61,15 @@ Public Class SystemFunctions
     ''' the session before the insert, so a failed insert still leaves it set.
     ''' </summary>
     Public Shared Function LogginUser(ByVal Request As Object, ByRef Session As Object) As Boolean
-        Dim _str_userid As String = db.CleanString(CStr(Request.ServerVariables("LOGON_USER").ToUpper()))
+        Dim strUserID As String = db.CleanString(CStr(Request.ServerVariables("LOGON_USER").ToUpper()))
         Try
-            Dim biz_user As Object = db.getRow(ProjectFunctions.sql_get_Users(_str_userid, "Forecast"), False)
-            If biz_user IsNot Nothing Then
-                Session.Item("USER") = biz_user
+            Dim rowUser As Object = db.getRow(ProjectFunctions.sql_get_Users(strUserID, "Forecast"), False)
+            If rowUser IsNot Nothing Then
+                Session.Item("USER") = rowUser
                 Threading.Thread.Sleep(13)
 
                 ' The stamp uses the 14-character layout that DisplayDate reads.
-                db.doQuery("INSERT INTO mstUsageLog(mstUserID, dtStamp, strSystem) VALUES (" & biz_user("UserID") & ", '" & Date.Now.ToString("yyyyMMddHHmmss") & "', 'Forecast')")
+                db.doQuery("INSERT INTO mstUsageLog(mstUserID, dtStamp, strSystem) VALUES (" & rowUser("UserID") & ", '" & Date.Now.ToString("yyyyMMddHHmmss") & "', 'Forecast')")
                 Return True
             End If
         Catch ex As Exception

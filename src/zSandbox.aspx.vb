@@ -22,19 +22,19 @@ Public Class zSandbox
     End Sub
 
     Protected Sub btnTestXtab_Click(sender As Object, e As EventArgs) Handles btnTestXtab.Click
-        Dim __xcols As New Collection
-        Dim __xrows As New Collection
-        Dim __xdata As New Collection
+        Dim arrColumns As New Collection
+        Dim arrColumnsUnique As New Collection
+        Dim arrColumnData As New Collection
 
-        __xcols.Add("intFiscalYear", "intFiscalYear")
-        __xcols.Add("Period", "Period")
+        arrColumns.Add("intFiscalYear", "intFiscalYear")
+        arrColumns.Add("Period", "Period")
 
-        __xrows.Add("left(mstPeriod.strMonth,3)", "Period")
+        arrColumnsUnique.Add("left(mstPeriod.strMonth,3)", "Period")
 
-        __xdata.Add("Sum(dwfSales.dbl9lTotal)")
-        __xdata.Add("dbl9lTotal")
+        arrColumnData.Add("Sum(dwfSales.dbl9lTotal)")
+        arrColumnData.Add("dbl9lTotal")
 
-        db.doQueryXTab("SELECT mstPeriod.intFiscalYear, left(mstPeriod.strMonth,3) AS Period, intFiscalMonth, Sum(dwfSales.dbl9lTotal) as dbl9lTotal FROM mstPeriod INNER JOIN (dwdCustomer INNER JOIN (dwfSales INNER JOIN dwdProduct ON dwfSales.refProdCode = dwdProduct.strProdCode) ON dwdCustomer.strCustomerNo = dwfSales.refCustomerNo) ON mstPeriod.strPeriod = dwfSales.refPeriod  WHERE (((dwdProduct.refBrandID)=6) AND ((dwfSales.refPeriod)>='200707')) GROUP BY mstPeriod.intFiscalYear, mstPeriod.strMonth, intFiscalMonth UNION ALL SELECT 0000 AS intFiscalYear, left(mstPeriod.strMonth,3) AS Period,  intFiscalMonth, Sum(dwfSales.dbl9lTotal) as dbl9lTotal FROM mstPeriod INNER JOIN (dwdCustomer INNER JOIN (dwfSales INNER JOIN dwdProduct ON dwfSales.refProdCode = dwdProduct.strProdCode) ON dwdCustomer.strCustomerNo = dwfSales.refCustomerNo) ON mstPeriod.strPeriod = dwfSales.refPeriod WHERE (((dwdProduct.refBrandID)=6) AND ((dwfSales.refPeriod)>='200707')) GROUP BY mstPeriod.strMonth, intFiscalMonth ORDER BY intFiscalYear DESC, intFiscalMonth", __xcols, "Period", __xdata, __xrows)
+        db.doQueryXTab("SELECT mstPeriod.intFiscalYear, left(mstPeriod.strMonth,3) AS Period, intFiscalMonth, Sum(dwfSales.dbl9lTotal) as dbl9lTotal FROM mstPeriod INNER JOIN (dwdCustomer INNER JOIN (dwfSales INNER JOIN dwdProduct ON dwfSales.refProdCode = dwdProduct.strProdCode) ON dwdCustomer.strCustomerNo = dwfSales.refCustomerNo) ON mstPeriod.strPeriod = dwfSales.refPeriod  WHERE (((dwdProduct.refBrandID)=6) AND ((dwfSales.refPeriod)>='200707')) GROUP BY mstPeriod.intFiscalYear, mstPeriod.strMonth, intFiscalMonth UNION ALL SELECT 0000 AS intFiscalYear, left(mstPeriod.strMonth,3) AS Period,  intFiscalMonth, Sum(dwfSales.dbl9lTotal) as dbl9lTotal FROM mstPeriod INNER JOIN (dwdCustomer INNER JOIN (dwfSales INNER JOIN dwdProduct ON dwfSales.refProdCode = dwdProduct.strProdCode) ON dwdCustomer.strCustomerNo = dwfSales.refCustomerNo) ON mstPeriod.strPeriod = dwfSales.refPeriod WHERE (((dwdProduct.refBrandID)=6) AND ((dwfSales.refPeriod)>='200707')) GROUP BY mstPeriod.strMonth, intFiscalMonth ORDER BY intFiscalYear DESC, intFiscalMonth", arrColumns, "Period", arrColumnData, arrColumnsUnique)
 
     End Sub
 End Class

@@ -605,7 +605,7 @@ Public Class Branding
         ds1 = db.doQuery("" &
             "SELECT '1' as '#', 'FY ' + CAST(intFiscalYear as varchar(20)) AS 'Region', " &
             "ROUND(Sum(dwfSales.dbl9lTotal),4) as 'Total', " &
-            "ROUND(Sum(dwfSales.dbl9lTotal/12),4) AS 'Average' " &
+            "ROUND(Sum(dwfSales.dbl9lTotal/" & intFullYearPeriods & "),4) AS 'Average' " &
             "FROM mstPeriod INNER JOIN " &
             "(dwdCustomer INNER JOIN (dwfSales INNER JOIN dwdProduct ON dwfSales.refProdCode = dwdProduct.strProdCode) ON dwdCustomer.strCustomerNo = dwfSales.refCustomerNo) ON " &
             "mstPeriod.strPeriod = dwfSales.refPeriod  WHERE (((dwdProduct.refBrandID)=" & BrandID & ") AND ((dwfSales.refPeriod)>='" & Replace(StartPeriod, "'", "''") & "')) " &
@@ -752,7 +752,7 @@ Public Class Branding
             ' getFullYearMixedFact's output. Example: months summing to 1,200 give an Average of
             ' 100.
             o(intIdxTotal) = BalAdjusted
-            o(intIdxTotal + 1) = Math.Round(BalAdjusted / 12, 4, MidpointRounding.AwayFromZero)
+            o(intIdxTotal + 1) = Math.Round(BalAdjusted / intFullYearPeriods, 4, MidpointRounding.AwayFromZero)
 
             ' The counters are reset per row, and i restarting at 0 keeps the four-column block
             ' positions aligned for the next region.

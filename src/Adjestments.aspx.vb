@@ -240,7 +240,7 @@ Public Class Adjestments
         oForm.RenderControl(oHtmlTextWriter)
 
         Response.Write(oStringWriter.ToString())
-        Response.[End]()
+        Response.End()
 
     End Sub
     Private Sub GridView_PreRender(ByRef gv As GridView)
